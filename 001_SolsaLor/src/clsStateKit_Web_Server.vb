@@ -15,6 +15,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
     End Structure
 
     Private myClassData As WebSettings
+    Private myOptions As clsAppOptions.VersionOptions
 
     ''' <summary>
     ''' This must run before the other members, which all read myClassData. File names are the last
@@ -23,6 +24,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
     ''' as given.
     ''' </summary>
     Public Sub SetVersionYear(ByVal versionOptions As clsAppOptions.VersionOptions)
+        myOptions = versionOptions
         With myClassData
             .VersionYear = versionOptions.VersionYear
             .downloadPath = Path.Combine(myGlobalOptions.DownloadsFolder, versionOptions.StateKitFolder_Download)
@@ -41,7 +43,72 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
 
     End Sub
 
-    Public Sub GetDateAndVersion(ByRef zipDate As Date, ByRef zipVersion As String)
+    ''' <summary>
+    ''' Fetches the version's date file to its local name, replacing an older copy. Returns "" or
+    ''' the error message.
+    ''' </summary>
+    Public Function DownloadDateFile() As String
+        If File.Exists(myClassData.localDateFilename) Then File.Delete(myClassData.localDateFilename)
+        Return FetchFile(myClassData.webDateFilename, myClassData.localDateFilename)
+    End Function
+
+    ''' <summary>
+    ''' Fetches the kit zip into the download folder, with the version's before and after download
+    ''' scripts run around it. Returns "" or the error message.
+    ''' </summary>
+    Public Function DownloadStateKit() As String
+        RunDownloadScript(myOptions.ScriptToRunBeforeDownload, "Running Pre Download Script")
+        Dim errString As String = FetchFile(myClassData.webZipFilename, myClassData.localZipFilename)
+        If errString.Length = 0 Then RunDownloadScript(myOptions.ScriptToRunAfterDownload, "Running Post Download Script")
+        Return errString
+    End Function
+
+    Private Sub RunDownloadScript(ByVal ScriptFilename As String, ByVal Title As String)
+        If Not File.Exists(ScriptFilename) Then Exit Sub
+        With myLog
+            .WriteLine("")
+            .WriteLine(Title)
+            .WriteLine(ScriptFilename)
+        End With
+        Using myScript As New clsScriptFile
+            myScript.RunScript(ScriptFilename, "", False, True)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An http(s) or ftp source is fetched over the web; a LAN or local path is copied.
+    ''' </summary>
+    Private Function FetchFile(ByVal WebPath As String, ByVal LocalPath As String) As String
+        Dim myType As clsFilesAndFolders.PathType
+        Using myFiles As New clsFilesAndFolders
+            myType = myFiles.GetPathType(WebPath)
+        End Using
+        If myType <> clsFilesAndFolders.PathType.HTTP And myType <> clsFilesAndFolders.PathType.FTP Then
+            Return CopyStateKitFromServer(WebPath, LocalPath)
+        End If
+        With myLog
+            .WriteLine("")
+            .WriteLine(Chr(9) & "Downloading file:")
+            .WriteLine(Chr(9) & Chr(9) & "From  -> " & WebPath)
+            .WriteLine(Chr(9) & Chr(9) & "To    -> " & LocalPath)
+        End With
+        Try
+            Directory.CreateDirectory(Path.GetDirectoryName(LocalPath))
+            Using myClient As New Net.WebClient
+                myClient.DownloadFile(WebPath, LocalPath)
+            End Using
+            Return ""
+        Catch ex As Exception
+            myLog.WriteError(ex.Message, "clsStateKit-Web-Server", "FetchFile")
+            Return ex.Message
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' zipVersion and statusVersion both take the date file's VERSION: the first is compared with
+    ''' the deployed kit, the second is shown in the list.
+    ''' </summary>
+    Public Sub GetDateAndVersion(ByRef zipDate As Date, ByRef zipVersion As String, ByRef statusVersion As String)
 
         With myLog
             .WriteLine("")
@@ -53,6 +120,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
         ' not parse.
         zipDate = GetAlternateDate()
         zipVersion = ""
+        statusVersion = ""
 
         If Not File.Exists(myClassData.localDateFilename) Then
             myLog.WriteLine(Chr(9) & "-> Local Date file not found - using alternate date")
@@ -66,6 +134,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
                     ' becomes "----".
                     zipVersion = myini.GetINIString(myClassData.localDateFilename, "DATE_VERSION", _
                                                     "VERSION", "----")
+                    statusVersion = zipVersion
 
                     With myLog
                         .WriteLine(Chr(9) & "From  -> " & myClassData.localDateFilename)
