@@ -957,7 +957,7 @@ Public Class clsCivil3D_Configuration
                             If myReg.isCurrentUser Then
                                 rString = myRegistry.UpdateKeyValue_HKCU(myReg.KeyPath, myReg.KeyName, myReg.KeyValue, myReg.KeyValueKind, True)
                             Else
-                                rString = myRegistry.UpdateKeyValue_HKLM(myReg.KeyName, myReg.KeyValue, myReg.KeyValueKind, True)
+                                rString = myRegistry.UpdateKeyValue_HKLM(myReg.KeyPath, myReg.KeyName, myReg.KeyValue, myReg.KeyValueKind, True)
                             End If
                         End If
 
