@@ -59,7 +59,7 @@ Public Class clsWindowsShortcuts
     ''' </summary>
     Public Function OneDriveDesktop() As String
         Dim ReturnValue As String = OneDrivePath()
-        ' Environ gives an empty string for an undefined variable, so Length is safe here.
+        ' OneDrivePath gives an empty string for an undefined variable, so Length is safe here.
         If ReturnValue.Length > 0 Then
             Dim PathOnly As String = System.IO.Path.Combine(ReturnValue, "Desktop")
             If IO.Directory.Exists(PathOnly) Then
@@ -74,7 +74,8 @@ Public Class clsWindowsShortcuts
         Dim sReturn As String = ""
 
         Try
-            sReturn = Environ("OneDrive")
+            ' Environ gives Nothing for an undefined variable.
+            sReturn = If(Environ("OneDrive"), "")
         Catch ex As Exception
             sReturn = ""
         End Try
