@@ -592,9 +592,10 @@ Public Class clsFilesAndFolders
 
         GetFolderFromPath = ""
         Try
-            Temp = inPath.Split("\"c)
-            ' Returns the last backslash segment, file name with extension; "C:\Kits\run.vbs"
-            ' gives "run.vbs", a trailing backslash gives "", and failures give "".
+            Temp = inPath.Split("\"c, "/"c)
+            ' Returns the last segment, split at a backslash or at the slash that folder listings
+            ' give under Mono, file name with extension; "C:\Kits\run.vbs" gives "run.vbs", a
+            ' trailing backslash gives "", and failures give "".
             GetFolderFromPath = Temp(UBound(Temp))
         Catch ex As Exception
         End Try
