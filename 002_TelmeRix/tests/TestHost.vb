@@ -63,12 +63,12 @@ Public Module TestHost
 
     Public Function SettingsIni(ByVal GlobalLines As String, ByVal Lines2022 As String) As String
         Return String.Join(vbLf, {
-            "[GLOBAL_OPTIONS]", "SupportedVersions=2024, 2022", $"DownloadsFolder={Root}/Downloads", GlobalLines,
-            "[C3D_2022_OPTIONS]", "UpdateGroupPolicy=True",
+            "[GLOBAL_OPTIONS]", GlobalLines, "SupportedVersions=2024, 2022", $"DownloadsFolder={Root}/Downloads",
+            "[C3D_2022_OPTIONS]", Lines2022, "UpdateGroupPolicy=True",
             $"StateKit_SourceZIP=http://127.0.0.1:{PORT}/MELVARIAStateKit_2022.zip",
             $"StateKit_DateFile=http://127.0.0.1:{PORT}/update2022.txt",
             "StateKitIni_Deployed=%ProgramData%\Autodesk\ApplicationPlugins\MDTSK2022.bundle\Content\MELVARIAStatekit.ini",
-            "RegistryTextFile_Download=Registry.txt", Lines2022,
+            "RegistryTextFile_Download=Registry.txt",
             "[C3D_VERSION_ID]", "2022=R24.1", "[PROFILE_FOLDERS]", "2022=ACAD-5100:409"})
     End Function
 
