@@ -56,6 +56,8 @@ Public Module TestHost
             myZip.AddDirectory(Path.Combine(Stubs, "kit"))
             myZip.Save(Scratch("web/MELVARIAStateKit_2022.zip"))
         End Using
+        Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\MELVARIA", False)
+        Registry.CurrentUser.DeleteSubKeyTree("Software\MELVARIA", False)
         Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Autodesk\AutoCAD\R24.1\ACAD-5100:409", "AcadLocation", Stubs)
         File.WriteAllText(Path.Combine(ExeFolder, "StandardDesktopConfiguration.ini"), SettingsIni(GlobalLines, Lines2022))
         Boxes.Clear()
@@ -132,6 +134,7 @@ Public Module TestHost
                                     Next
                                 End Sub
         Closer.Start()
+        My.MyProject.Forms.frmMain = Nothing
         Dim MainForm As frmMain = My.MyProject.Forms.frmMain
         MainForm.Show()
         Application.DoEvents()
