@@ -15,7 +15,7 @@ Public Class clsFormDialogs : Implements IDisposable
         Try
             If myList.Columns.Count = 0 Then
                 For Each sName As String In COLUMN_NAMES
-                    myList.Columns.Add(New ColHeader(sName, 100, HorizontalAlignment.Left, True))
+                    myList.Columns.Add(New ColHeader(sName, If(sName = "Status", 160, 90), HorizontalAlignment.Left, True))
                 Next
             End If
             Dim isEnabled As Boolean = CBool(Values(1))
