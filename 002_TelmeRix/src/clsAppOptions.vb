@@ -324,6 +324,9 @@ Public Class clsAppOptions
                 ' "C3D_2022_OPTIONS".
                 INI_SECTION_YYYY = Replace(INI_SECTION, "YYYY", myVersionYear.ToString)
 
+                ' Each year starts from empty options, so a year whose Civil 3D is not installed
+                ' keeps none of the previous year's values.
+                myAppParams = New VersionOptions
                 With myAppParams
                     .VersionYear = myVersionYear
                     .IsUpdatePending = False

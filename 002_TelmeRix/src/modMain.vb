@@ -108,8 +108,6 @@ Module modMain
         Dim STATEKIT_LATEST_VERSION_NUMBER As String
         Dim STATEKIT_STATUS_TEXT As String
         STATEKIT_STATUS_TEXT = ""
-        STATEKIT_LATEST_VERSION_NUMBER = ""
-        STATEKIT_STATUS_VERSION_NUMBER = ""
         RepairsAvailable = False
         GetVersionString()
         ' =====================================================================================================================
@@ -122,6 +120,8 @@ Module modMain
             Dim myC3DInfo As clsCivil3D_Initalization.Civil3DParameters = myC3DInit.GetC3DVersion(VersionIdx)
             myC3DInit.GetSSAVersion(VersionIdx)
             ListStr.Clear()
+            STATEKIT_LATEST_VERSION_NUMBER = ""
+            STATEKIT_STATUS_VERSION_NUMBER = ""
             If myC3DInfo.isInstalled Then
                 myVersionOptions = myAppOptions.GetVersionOptions(VersionIdx)
                 With myC3DConfig

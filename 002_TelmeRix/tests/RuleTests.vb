@@ -47,14 +47,16 @@ Public Class RuleTests
 
     <Fact>
     Public Sub Checks_UpToDateInstalledAndRepairable()
-        NewSession()
+        NewSession("SupportedVersions=2022, 2024")
         Dim Deployed As String = Scratch("ProgramData/Autodesk/ApplicationPlugins/MDTSK2022.bundle/Content/")
         Directory.CreateDirectory(Deployed)
         File.Copy(Path.Combine(Stubs, "kit/Source/App/MDTSK2022.bundle/Content/MELVARIAStatekit.ini"), Deployed & "MELVARIAStatekit.ini")
         File.WriteAllText(Deployed & "MELVARIAStatekit_2022_Date.txt", "[DATE_VERSION]" & vbLf & "DATE=11/02/2026" & vbLf & "VERSION=3.1")
         OnUi(Sub()
                  Dim MainForm As frmMain = StartProgram()
-                 Assert.Equal({"Update Pending - V3.2", "11/02/2026", "3.1"}, {3, 4, 5}.Select(Function(i) Rows(MainForm)(1).SubItems(i).Text).ToArray)
+                 Assert.Equal({"Update Pending - V3.2", "11/02/2026", "3.1"}, {3, 4, 5}.Select(Function(i) Rows(MainForm)(0).SubItems(i).Text).ToArray)
+                 ' The version not installed, listed after one that is, shows no kit values.
+                 Assert.Equal({"Civil 3D Not Installed", "", "", ""}, {3, 4, 5, 6}.Select(Function(i) Rows(MainForm)(1).SubItems(i).Text).ToArray)
                  myC3DConfig.SetVersion(2022)
                  Assert.True(myC3DConfig.IsInstalled)
                  Assert.True(myC3DConfig.IsVersionUptoDate("3.1"))
