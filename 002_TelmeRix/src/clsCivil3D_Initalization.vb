@@ -113,8 +113,8 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
     Private listYears As New List(Of Integer)
 
     ''' <summary>
-    ''' After the year is substituted, %APPDATA% is expanded in AddVersion. Only the Imperial
-    ''' profile file is checked.
+    ''' After the year is substituted, %APPDATA% is expanded in InitializeCivil3D. Only the
+    ''' Imperial profile file is checked.
     ''' </summary>
     Private Const PROFILE_PATH As String = "%APPDATA%\Autodesk\C3D YYYY\enu\Support\Profiles\C3D_Imperial\Profile.aws"
 
@@ -233,14 +233,6 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
                 .ProfileImperial = Replace(C3D_IMPERIAL_PROFILE, "YYYY", VersionYear.ToString)
                 .ProfileMetric = Replace(C3D_METRIC_PROFILE, "YYYY", VersionYear.ToString)
                 .ProfileOther = Replace(C3D_OTHER_PROFILE, "YYYY", VersionYear.ToString)
-
-                ' ProfilePath is set only here. DefaultProfileExists and InitializeCivil3D
-                ' therefore check the profile of the most recently added year.
-                ProfilePath = Replace(PROFILE_PATH, "YYYY", VersionYear.ToString)
-
-                Using myWinShort As New clsWindowsShortcuts
-                    ProfilePath = myWinShort.ExpandEnvironmentVariable(ProfilePath)
-                End Using
 
             End With
 
@@ -501,6 +493,13 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
     Public Sub InitializeCivil3D(VersionYear As Integer)
 
         myC3D = GetC3DVersion(VersionYear)
+
+        ' DefaultProfileExists checks ProfilePath, so it is set to this year's profile here.
+        ProfilePath = Replace(PROFILE_PATH, "YYYY", VersionYear.ToString)
+
+        Using myWinShort As New clsWindowsShortcuts
+            ProfilePath = myWinShort.ExpandEnvironmentVariable(ProfilePath)
+        End Using
 
         myDialog.ProgressBarSetup(1, 3, 1)
 

@@ -73,7 +73,8 @@ Public Class JobTests
 
     <Fact>
     Public Sub Install_DownloadsUnzipsAndInstallsTheKit()
-        NewSession()
+        ' 2022 is not the version added last, so initializing it must check its own profile.
+        NewSession("SupportedVersions=2022, 2024")
         Directory.CreateDirectory(Scratch("ProgramData/MELVARIA"))
         File.WriteAllText(Scratch("ProgramData/MELVARIA/Obsolete.txt"), "old")
         OnUi(Sub()
@@ -84,6 +85,7 @@ Public Class JobTests
         Assert.Equal({"Installation Completed Successfully"}, Boxes)
         Assert.True(File.Exists(Scratch("Downloads/MELVARIAStateKit_2022/MELVARIAStateKit_2022.zip")), "Downloads/MELVARIAStateKit_2022/MELVARIAStateKit_2022.zip")
         Assert.True(Directory.Exists(Scratch("LOCALAPPDATA/Autodesk/C3D 2022")), "LOCALAPPDATA/Autodesk/C3D 2022")
+        Assert.Contains("C3D 2022\enu\Support\Profiles\C3D_Imperial\Profile.aws" & vbLf & vbTab & vbTab & "=> Initialization successful", LogText())
         Assert.False(File.Exists(Scratch("ProgramData/MELVARIA/Obsolete.txt")), "ProgramData/MELVARIA/Obsolete.txt")
         Assert.True(File.Exists(Scratch("ProgramData/MELVARIA/Stnd/Templates/MELVARIA.dwt.txt")), "ProgramData/MELVARIA/Stnd/Templates/MELVARIA.dwt.txt")
         Assert.True(File.Exists(Scratch("ProgramData/MELVARIA/Readme.txt")), "ProgramData/MELVARIA/Readme.txt")
