@@ -149,8 +149,7 @@ Public Class JobTests
         ' Mono here can only hand over something it can run, so both targets are stand-in scripts.
         NewSession("WhatsNewURL=" & Path.Combine(Stubs, "web/whatsnew"))
         Dim Guide As String = Path.Combine(ExeFolder, "MELVARIA StateKit Updater User's Guide.pdf")
-        File.WriteAllText(Guide, "#!/bin/sh" & vbLf & "echo ""guide opened"" >> ""$TEMP/stand-ins.log""" & vbLf)
-        Process.Start("chmod", $"+x ""{Guide}""").WaitForExit()
+        File.Copy(Path.Combine(Stubs, Path.GetFileName(Guide)), Guide, True)
         Try
             OnUi(Sub()
                      Dim MainForm As frmMain = StartProgram()
@@ -165,7 +164,7 @@ Public Class JobTests
             File.Delete(Guide)
         End Try
         Assert.Contains("What's New stand-in opened", StandInLog())
-        Assert.Contains("guide opened", StandInLog())
+        Assert.Contains("User's Guide stand-in opened", StandInLog())
     End Sub
 
     <Fact>
