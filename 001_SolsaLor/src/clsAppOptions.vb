@@ -86,9 +86,10 @@ Public Class clsAppOptions
                 ' Select Case True runs the first Case whose condition is True.
                 Select Case True
                     Case InStr(arg, "-ini", CompareMethod.Text) > 0
-                        ' An argument without "=" leaves strs with one element, and strs(1)
-                        ' throws. A value that contains a second "=" is cut off at it.
+                        ' An argument without "=" gives "", so the default ini is used. A value
+                        ' that contains a second "=" is cut off at it.
                         Dim strs As String() = Split(arg, "=")
+                        If UBound(strs) < 1 Then Return ""
                         Return (strs(1))
                     Case InStr(arg, "-?", CompareMethod.Text) > 0
                         MsgBox(My.Application.Info.ProductName & " usage:" & vbCrLf _
@@ -224,12 +225,12 @@ Public Class clsAppOptions
                     myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
                     .SupportedVersions = myIniFile.GetINIString(iniFilename, sect, "SupportedVersions", "2022")
                     myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
-                    ' A SupportedVersions of "2022, 2023" yields 2022 and 2023. An empty value or
-                    ' any non-numeric entry fails the Integer conversion in Add.
+                    ' A SupportedVersions of "2022, 2023" yields 2022 and 2023; empty entries are
+                    ' skipped. Any non-numeric entry fails the Integer conversion in Add.
                     Dim strs As String() = Split(.SupportedVersions, ",")
                     myVersionList.Clear()
                     For i = LBound(strs) To UBound(strs)
-                        myVersionList.Add(Trim(strs(i)))
+                        If Trim(strs(i)).Length > 0 Then myVersionList.Add(Trim(strs(i)))
                     Next
                     .DownloadsFolder = myIniFile.GetINIString(iniFilename, sect, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
                     myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
@@ -338,7 +339,7 @@ Public Class clsAppOptions
                             ' itself, e.g. "2022", not from the per-year section.
                             .Civil3DVersionID = myIniFile.GetINIString(iniFilename, INI_SECTION_VERSION, v.ToString, "R24.1")
                             myLog.WriteLine("" & vbTab & vbTab & ">>> Civil 3D Version ID = " & .Civil3DVersionID)
-                            .Civil3DRegistryFolder = myIniFile.GetINIString(iniFilename, INI_SECTION_REGISTRY, v.ToString, "C:\ZENLABEX\StateKit\Downloads")
+                            .Civil3DRegistryFolder = myIniFile.GetINIString(iniFilename, INI_SECTION_REGISTRY, v.ToString, "ACAD-5100:409")
                             myLog.WriteLine("" & vbTab & vbTab & ">>> Civil 3D Registry Folder = " & .Civil3DRegistryFolder)
 
                             .Civil3D_Shortcut = myIniFile.GetINIString(iniFilename, sect, "Civil3D_Shortcut", "")

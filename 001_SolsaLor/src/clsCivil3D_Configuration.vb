@@ -819,8 +819,8 @@ Public Class clsCivil3D_Configuration
                     .WriteLine("" + vbTab + vbTab + "--> Target: " + configSection.TargetPath)
 
                     ' Treated as a desktop shortcut when the target ends in ".lnk" and its folder
-                    ' path contains "Desktop". And evaluates both sides.
-                    If Path.GetExtension(configSection.TargetPath).ToLower = ".lnk" And InStr(Path.GetDirectoryName(configSection.TargetPath), "Desktop") > 0 Then
+                    ' path contains "Desktop".
+                    If Path.GetExtension(configSection.TargetPath).ToLower = ".lnk" AndAlso InStr(Path.GetDirectoryName(configSection.TargetPath), "Desktop") > 0 Then
                         isDesktopShortcut = True
 
                         ' A shortcut whose target contains the application title is skipped when
@@ -993,8 +993,7 @@ Public Class clsCivil3D_Configuration
                 Using regInstall As New clsRegistry
                     regData = regInstall.ReadRegistryTextFile(RegistryFile)
                     ' An empty KeyName only creates the key, otherwise the value is written.
-                    ' strError is overwritten by each entry, and only the value left after the
-                    ' loop decides whether to return early.
+                    ' The first entry that fails ends the loop, and its message is returned.
                     For Each regInfo As clsRegistry.RegInfo In regData
                         If regInfo.KeyName.Length = 0 Then
                             If regInfo.isCurrentUser Then
@@ -1006,9 +1005,10 @@ Public Class clsCivil3D_Configuration
                             If regInfo.isCurrentUser Then
                                 strError = regInstall.UpdateKeyValue_HKCU(regInfo.KeyPath, regInfo.KeyName, regInfo.KeyValue, regInfo.KeyValueKind, True)
                             Else
-                                strError = regInstall.UpdateKeyValue_HKLM(regInfo.KeyName, regInfo.KeyValue, regInfo.KeyValueKind, True)
+                                strError = regInstall.UpdateKeyValue_HKLM(regInfo.KeyPath, regInfo.KeyName, regInfo.KeyValue, regInfo.KeyValueKind, True)
                             End If
                         End If
+                        If strError.Length > 0 Then Exit For
                     Next
                     If strError.Length > 0 Then
                         Return strError
@@ -1177,7 +1177,7 @@ Public Class clsCivil3D_Configuration
                     .WriteLine("" + vbTab + vbTab + "--> Source: " + configSection.SourceFullPath)
                     .WriteLine("" + vbTab + vbTab + "--> Target: " + configSection.TargetPath)
 
-                    If Path.GetExtension(configSection.TargetPath).ToLower = ".lnk" And InStr(Path.GetDirectoryName(configSection.TargetPath), "Desktop") > 0 Then
+                    If Path.GetExtension(configSection.TargetPath).ToLower = ".lnk" AndAlso InStr(Path.GetDirectoryName(configSection.TargetPath), "Desktop") > 0 Then
                         isDesktopShortcut = True
 
                         If configSection.TargetPath.Contains(My.Application.Info.Title) Then

@@ -109,7 +109,7 @@ Public Class clsRegistry : Implements IDisposable
 
     Public Function CreateSubKey_HKCU(ByVal KeyPath As String) As String
         Try
-            My.Computer.Registry.CurrentUser.CreateSubKey(KeyPath)
+            My.Computer.Registry.CurrentUser.CreateSubKey(KeyPath).Close()
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "CreateSubKey_HKCU")
@@ -119,13 +119,16 @@ Public Class clsRegistry : Implements IDisposable
 
     ''' <summary>
     ''' A failed create returns its message before anything is written. Because And evaluates both
-    ''' sides, DoesKeyExist_HKCU runs even when CreatePath is False.
+    ''' sides, DoesKeyExist_HKCU runs even when CreatePath is False; a missing key is then
+    ''' reported and not created.
     ''' </summary>
     Public Function UpdateKeyValue_HKCU(ByVal KeyPath As String, ByVal KeyValueName As String, _
                                ByVal KeyValue As String, ByVal CreatePath As Boolean) As String
         Dim ErrString As String = ""
         If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) And CreatePath Then
             ErrString = CreateSubKey_HKCU(KeyPath)
+        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
+            ErrString = "Registry key not found: HKCU\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -152,15 +155,17 @@ Public Class clsRegistry : Implements IDisposable
         Dim ErrString As String = ""
         If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) And CreatePath Then
             ErrString = CreateSubKey_HKCU(KeyPath)
+        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
+            ErrString = "Registry key not found: HKCU\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
         End If
         Try
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\" & KeyPath, KeyValueName, KeyValue)
-            Dim rKey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(KeyPath, True)
-            rKey.SetValue(KeyValueName, KeyValue, KeyValueType)
-            rKey.Close()
+            Using rKey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(KeyPath, True)
+                rKey.SetValue(KeyValueName, KeyValue, KeyValueType)
+            End Using
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "UpdateKeyValue_HKCU")
@@ -179,8 +184,7 @@ Public Class clsRegistry : Implements IDisposable
 
 
     ''' <summary>
-    ''' On failure this returns the exception message, not "". GetKeyValue_HKLM returns "" in the
-    ''' same case.
+    ''' On failure this returns "", as GetKeyValue_HKLM does.
     ''' </summary>
     Public Function GetKeyValue_HKCU(ByVal KeyPath As String, ByVal KeyValueName As String) As String
         Dim KeyValue As String
@@ -189,7 +193,7 @@ Public Class clsRegistry : Implements IDisposable
             Return KeyValue
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "GetKeyValue_HKCU")
-            Return ex.Message
+            Return ""
         End Try
     End Function
     ''' <summary>
@@ -208,7 +212,7 @@ Public Class clsRegistry : Implements IDisposable
 
     Public Function CreateSubKey_HKLM(ByVal KeyPath As String) As String
         Try
-            My.Computer.Registry.LocalMachine.CreateSubKey(KeyPath)
+            My.Computer.Registry.LocalMachine.CreateSubKey(KeyPath).Close()
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "CreateSubKey_HKLM")
@@ -221,6 +225,8 @@ Public Class clsRegistry : Implements IDisposable
         Dim ErrString As String = ""
         If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) And CreatePath Then
             ErrString = CreateSubKey_HKLM(KeyPath)
+        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
+            ErrString = "Registry key not found: HKLM\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -246,6 +252,8 @@ Public Class clsRegistry : Implements IDisposable
         Dim ErrString As String = ""
         If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) And CreatePath Then
             ErrString = CreateSubKey_HKLM(KeyPath)
+        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
+            ErrString = "Registry key not found: HKLM\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -253,9 +261,9 @@ Public Class clsRegistry : Implements IDisposable
 
         Try
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\" & KeyPath, KeyValueName, KeyValue)
-            Dim rkey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(KeyPath, True)
-            rkey.SetValue(KeyValueName, KeyValue, KeyValueType)
-            rkey.Close()
+            Using rkey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(KeyPath, True)
+                rkey.SetValue(KeyValueName, KeyValue, KeyValueType)
+            End Using
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "UpdateKeyValue_HKLM")
@@ -383,8 +391,8 @@ Public Class clsRegistry : Implements IDisposable
                             myRegInfo.KeyValue = Trim(regline(i))
                     End Select
                 Next i
-                ' A blank line leaves KeyPath "" and is skipped.
-                If myRegInfo.KeyPath.Length > 0 Then myRegList.Add(myRegInfo)
+                ' A blank line leaves KeyPath "" and is skipped, as is a line without a known hive.
+                If myRegInfo.KeyPath.Length > 0 And GoodReg Then myRegList.Add(myRegInfo)
 
             Loop
 

@@ -179,12 +179,12 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
                 Dim sr As New IO.StreamReader(myClassData.localDateFilename)
                 ' Only the first line is read as the date.
                 Dim myString As String = sr.ReadLine()
+                sr.Close()
                 With myLog
                     .WriteLine(Chr(9) & "From  -> " & myClassData.localDateFilename)
                     .WriteLine(Chr(9) & "Value -> " & myString)
                 End With
                 myDate = CDate(myString)
-                sr.Close()
             Catch ex As Exception
                 myLog.WriteError(ex.Message, "", "GetDate")
             End Try
