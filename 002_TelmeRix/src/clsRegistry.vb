@@ -94,7 +94,7 @@ Public Class clsRegistry : Implements IDisposable
     Public Function CreateSubKey_HKCU(ByVal KeyPath As String) As String
         Try
             ' CreateSubKey opens an existing key without error, so repeated calls are harmless.
-            My.Computer.Registry.CurrentUser.CreateSubKey(KeyPath)
+            My.Computer.Registry.CurrentUser.CreateSubKey(KeyPath).Close()
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "CreateSubKey_HKCU")
@@ -134,11 +134,11 @@ Public Class clsRegistry : Implements IDisposable
             ' The string write comes first. The typed write then goes through a writable key; if
             ' OpenSubKey returns Nothing, the exception is caught below.
             My.Computer.Registry.SetValue("HKEY_CURRENT_USER\" & KeyPath, KeyValueName, KeyValue)
-            Dim MyKey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(KeyPath, True)
-            ' For a kind such as DWord, KeyValue must convert to a number, or SetValue throws and
-            ' the message is returned.
-            MyKey.SetValue(KeyValueName, KeyValue, KeyValueType)
-            MyKey.Close()
+            Using MyKey As RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(KeyPath, True)
+                ' For a kind such as DWord, KeyValue must convert to a number, or SetValue throws
+                ' and the message is returned.
+                MyKey.SetValue(KeyValueName, KeyValue, KeyValueType)
+            End Using
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "UpdateKeyValue_HKCU")
@@ -154,15 +154,14 @@ Public Class clsRegistry : Implements IDisposable
         End Try
     End Function
     ''' <summary>
-    ''' On failure the exception text is returned in place of a value, so callers cannot tell it
-    ''' from real data.
+    ''' Returns blank when the key or the value is missing, as GetKeyValue_HKLM does.
     ''' </summary>
     Public Function GetKeyValue_HKCU(ByVal KeyPath As String, ByVal KeyValueName As String) As String
         Try
             Return My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & KeyPath, KeyValueName, "").ToString()
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "GetKeyValue_HKCU")
-            Return ex.Message
+            Return ""
         End Try
     End Function
     'blank string returned if deleted, otherwise message
@@ -180,7 +179,7 @@ Public Class clsRegistry : Implements IDisposable
     'blank string returned if created, otherwise message
     Public Function CreateSubKey_HKLM(ByVal KeyPath As String) As String
         Try
-            My.Computer.Registry.LocalMachine.CreateSubKey(KeyPath)
+            My.Computer.Registry.LocalMachine.CreateSubKey(KeyPath).Close()
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "CreateSubKey_HKLM")
@@ -215,9 +214,9 @@ Public Class clsRegistry : Implements IDisposable
             My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\" & KeyPath, KeyValueName, KeyValue)
             ' As in the HKCU overload, a Nothing key from OpenSubKey ends up as a returned error
             ' message.
-            Dim MyKey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(KeyPath, True)
-            MyKey.SetValue(KeyValueName, KeyValue, KeyValueType)
-            MyKey.Close()
+            Using MyKey As RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey(KeyPath, True)
+                MyKey.SetValue(KeyValueName, KeyValue, KeyValueType)
+            End Using
             Return ""
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "UpdateKeyValue_HKLM")
@@ -233,7 +232,7 @@ Public Class clsRegistry : Implements IDisposable
         Dim MyRegKey As RegistryKey = Registry.LocalMachine
         ' open the Autodesk subkey
         Try
-            MyRegKey.OpenSubKey("SOFTWARE\Autodesk")
+            MyRegKey.OpenSubKey("SOFTWARE\Autodesk")?.Close()
             Dim sAutodeskBasePath As String = "HKEY_LOCAL_MACHINE\SOFTWARE\Autodesk\"
             Return My.Computer.Registry.GetValue(sAutodeskBasePath, KeyValueName, "").ToString()
         Catch ex As Exception
@@ -241,7 +240,7 @@ Public Class clsRegistry : Implements IDisposable
         End Try
     End Function
     ''' <summary>
-    ''' Unlike GetKeyValue_HKCU, a failure here returns blank rather than the message.
+    ''' A failure returns blank.
     ''' </summary>
     Public Function GetKeyValue_HKLM(ByVal KeyPath As String, ByVal KeyValueName As String) As String
         Try
@@ -264,6 +263,7 @@ Public Class clsRegistry : Implements IDisposable
         Catch ex As Exception
             sReturn = ""
         End Try
+        MyRegKey?.Close()
 
         Return sReturn
     End Function
@@ -280,6 +280,7 @@ Public Class clsRegistry : Implements IDisposable
         Catch ex As Exception
             sReturn = ""
         End Try
+        MyRegKey?.Close()
 
         Return sReturn
 
@@ -303,6 +304,7 @@ Public Class clsRegistry : Implements IDisposable
         Catch ex As Exception
             sReturn = ""
         End Try
+        MyRegKey?.Close()
 
         Return sReturn
 
@@ -358,10 +360,10 @@ Public Class clsRegistry : Implements IDisposable
                         Case 0 'key path
                             DoProcess = True
                             Select Case True
-                                Case Left(sCSV(Idx), 1) = "\"
-                                    sCSV(Idx) = Mid(sCSV(Idx), 2)
                                 Case Left(sCSV(Idx), 2) = "\\"
                                     sCSV(Idx) = Mid(sCSV(Idx), 3)
+                                Case Left(sCSV(Idx), 1) = "\"
+                                    sCSV(Idx) = Mid(sCSV(Idx), 2)
                             End Select
                             myRegInfo.KeyPath = sCSV(Idx)
                             ' The first segment names the hive, and the loop below rebuilds the
@@ -400,9 +402,10 @@ Public Class clsRegistry : Implements IDisposable
 
                     End Select
                 Next
-                ' A blank line leaves KeyPath empty and is skipped. RegInfo is a structure, so Add
-                ' stores a copy and later changes to myRegInfo do not alter it.
-                If myRegInfo.KeyPath.Length > 0 Then myRegList.Add(myRegInfo)
+                ' A blank line leaves KeyPath empty and is skipped, as is a line without a known
+                ' hive. RegInfo is a structure, so Add stores a copy and later changes to myRegInfo
+                ' do not alter it.
+                If myRegInfo.KeyPath.Length > 0 And DoProcess Then myRegList.Add(myRegInfo)
             Loop
             RegList = myRegList
         Catch ex As Exception

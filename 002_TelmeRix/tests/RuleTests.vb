@@ -142,6 +142,7 @@ Public Class RuleTests
         Assert.Equal(7, Registry.GetValue("HKEY_CURRENT_USER\Software\MELVARIA\Typed", "Count", Nothing))
         Assert.Equal("Kit", Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\MELVARIA\Typed", "Name", Nothing))
         Assert.Null(Registry.CurrentUser.OpenSubKey("Software\X"))
+        Assert.Null(Registry.CurrentUser.OpenSubKey("NOHIVE"))
     End Sub
 
     <Fact>
