@@ -94,7 +94,9 @@ Public Class clsAppOptions
                     ' The match is case-insensitive and looks anywhere in the argument, so
                     ' "-INI=..." also counts. The first matching argument wins.
                     Case InStr(Parser, "-ini", CompareMethod.Text) > 0
+                        ' Without "=" there is no path, and "" selects the default ini.
                         Dim Separator As String() = Split(Parser, "=")
+                        If UBound(Separator) < 1 Then Return ""
                         Return Separator(1)
                     Case InStr(Parser, "-?", CompareMethod.Text) > 0
                         MsgBox("" & My.Application.Info.ProductName & " usage:" & vbNewLine & "[-ini=<full path to parameter ini file>]Optional .ini file containing custom download and update settings")
@@ -277,13 +279,13 @@ Public Class clsAppOptions
                 .SupportedVersions = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "SupportedVersions", "2022")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
                 ' SupportedVersions is a comma list, so "2021, 2022" becomes 2021 and 2022, with
-                ' Trim removing the spaces. An empty value or a non-numeric entry makes CInt
-                ' throw. A year listed twice makes myAppDict.Add throw ArgumentException further
-                ' down.
+                ' Trim removing the spaces. Empty entries are skipped; a non-numeric entry makes
+                ' CInt throw. A year listed twice makes myAppDict.Add throw ArgumentException
+                ' further down.
                 Dim VersionAsString As String() = Split(.SupportedVersions, ",")
                 myVersionList.Clear()
                 For i = LBound(VersionAsString) To UBound(VersionAsString)
-                    myVersionList.Add(CInt(Trim(VersionAsString(i))))
+                    If Trim(VersionAsString(i)).Length > 0 Then myVersionList.Add(CInt(Trim(VersionAsString(i))))
                 Next
 
                 .DownloadsFolder = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
@@ -425,7 +427,7 @@ Public Class clsAppOptions
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Civil 3D Version ID = " & .Civil3DVersionID)
 
                         ' The registry folder is keyed by year in PROFILE_FOLDERS.
-                        .Civil3DRegistryFolder = INI.GetINIString(iniFilename, INI_SECTION_REGISTRY, myVersionYear.ToString, "C:\ZENLABEX\StateKit\Downloads")
+                        .Civil3DRegistryFolder = INI.GetINIString(iniFilename, INI_SECTION_REGISTRY, myVersionYear.ToString, "ACAD-5100:409")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Civil 3D Registry Folder = " & .Civil3DRegistryFolder)
 
                         .Civil3D_Shortcut = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "Civil3D_Shortcut", "")

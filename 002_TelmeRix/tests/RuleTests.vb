@@ -21,7 +21,7 @@ Public Class RuleTests
 
     <Fact>
     Public Sub Settings_FromTheIniAndFromTheDefaults()
-        NewSession("StartUpdateAutomatically=True", "ForceUpdate=True" & vbLf & "ProfileName=Field")
+        NewSession("StartUpdateAutomatically=True" & vbLf & "SupportedVersions=2024, 2022,", "ForceUpdate=True" & vbLf & "ProfileName=Field")
         myLog = New clsLogFile
         myC3DInit = New clsCivil3D_Initalization
         myC3DConfig = New clsCivil3D_Configuration
