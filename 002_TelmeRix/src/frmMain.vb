@@ -182,6 +182,8 @@ Public Class frmMain
     End Sub
 
     Private Sub btnInstall_Click(sender As Object, e As EventArgs) Handles btnInstall.Click
+        ' Install always downloads, even after a Refresh that stopped early.
+        bRepair = False
         StartInstall()
     End Sub
 

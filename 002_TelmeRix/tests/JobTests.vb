@@ -110,6 +110,16 @@ Public Class JobTests
         Assert.Contains("Repair only - Download skipped", LogText())
         Assert.DoesNotContain("--> Source: ", LogText())
         Assert.True(File.Exists(Scratch("ProgramData/MELVARIA/Stnd/Layers.txt")))
+        ' After a Refresh that fails, Install downloads again.
+        File.WriteAllText(Scratch("Downloads/MELVARIAStateKit_2022/RemoveList.txt"), "%ProgramData")
+        OnUi(Sub()
+                 Dim MainForm As frmMain = StartProgram()
+                 MainForm.btnRepair.PerformClick()
+                 Assert.Equal("Install(Update) failed for Civil 3D 2022", MainForm.lblMajor.Text)
+                 MainForm.btnInstall.PerformClick()
+                 Assert.Equal("State Kit download for Civil 3D is not available: 2022", MainForm.lblMajor.Text)
+                 CloseProgram(MainForm)
+             End Sub)
     End Sub
 
     <Fact>
