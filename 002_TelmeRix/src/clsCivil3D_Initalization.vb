@@ -411,16 +411,17 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
 
     Public Function StartCivil3D(VersionYear As Integer, dwgFilename As String) As Boolean
 
-        If Not IsCivil3DInstalled() Then Return False
-
+        ' The requested year is loaded into myC3D before the install check reads it.
         myC3D = GetC3DVersion(VersionYear)
+
+        If Not IsCivil3DInstalled() Then Return False
 
         Dim strCommand As String
 
         If File.Exists(dwgFilename) Then
             ' Launches with the Imperial profile no matter what SetProfile chose. The drawing is
             ' added only if the file exists.
-            strCommand = myC3D.ProfileImperial & " """ & dwgFilename & ""
+            strCommand = myC3D.ProfileImperial & " """ & dwgFilename & """"
         Else
             strCommand = myC3D.ProfileImperial
         End If
@@ -455,7 +456,13 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
 
                 Dim strProgram As String
 
-                strProgram = p.Modules.Item(0).FileName
+                ' A process whose modules cannot be read has no known path, so only AllVersions
+                ' closes it.
+                Try
+                    strProgram = p.Modules.Item(0).FileName
+                Catch ex As Exception
+                    strProgram = ""
+                End Try
                 bCloseVersion = False
 
                 If AllVersions Then
@@ -611,10 +618,10 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
         Dim strRoamingFolder As String = System.IO.Path.Combine(Environ("APPDATA"), "Autodesk\C3D " & VersionYear.ToString)
 
         Try
-            ' Directory.Delete throws if the folder is missing. If Local is absent, Roaming is not
-            ' tried. If Roaming fails, Local is already gone.
-            Directory.Delete(strLocalFolder, True)
-            Directory.Delete(strRoamingFolder, True)
+            ' A missing folder is skipped, so Roaming is removed even when Local is absent. If
+            ' Roaming fails, Local is already gone.
+            If Directory.Exists(strLocalFolder) Then Directory.Delete(strLocalFolder, True)
+            If Directory.Exists(strRoamingFolder) Then Directory.Delete(strRoamingFolder, True)
             Return True
         Catch ex As Exception
             Return False
@@ -631,6 +638,9 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
     ''' StartSSA returned False.
     ''' </summary>
     Public Sub InitializeSSA(VersionYear As Integer)
+
+        ' StopSSA closes the program of the year loaded in myC3D, so this year is loaded first.
+        myC3D = GetC3DVersion(VersionYear)
 
         myDialog.ProgressBarSetup(1, 3, 1)
         myDialog.ProgressUpdate("Initializing Applications", "Storm and Sanitary")
@@ -728,7 +738,13 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
 
                 Dim strProgram As String
 
-                strProgram = p.Modules.Item(0).FileName
+                ' A process whose modules cannot be read has no known path, so only AllVersions
+                ' closes it.
+                Try
+                    strProgram = p.Modules.Item(0).FileName
+                Catch ex As Exception
+                    strProgram = ""
+                End Try
                 bCloseVersion = False
 
                 If AllVersions Then
