@@ -75,9 +75,9 @@ Public Class clsFilesAndFolders
                 MsgBox("Output folder was not created: " & outPath, vbExclamation, Application.ProductName)
                 Return False
             End If
-            ' True when CopyFolder reports any nonzero count, so a template holding no files
-            ' yields False.
-            blnStatus = (CopyFolder(inPath, outPath, templateFolderName, newFolderName) <> 0)
+            ' True when CopyFolder reports a positive count; a template holding no files or a
+            ' failed copy (a negative count) yields False.
+            blnStatus = (CopyFolder(inPath, outPath, templateFolderName, newFolderName) > 0)
         Catch ex As Exception
             MsgBox("CopyFolderFromTemplate Execption: " & ex.Message)
         End Try
@@ -145,7 +145,7 @@ Public Class clsFilesAndFolders
                     baseName = GetBaseName(subFiles(inFile))
                     If baseName.Contains(oldName) Then
                         fullName = Path.Combine(outPath, GetFolderFromPath(subFiles(inFile)))
-                        newFile = fullName.Replace(oldName, newName)
+                        newFile = Path.Combine(outPath, GetFolderFromPath(subFiles(inFile)).Replace(oldName, newName))
                         ' If a file with the new name already exists, Move throws and the catch
                         ' makes the count negative.
                         File.Move(fullName, newFile)
@@ -172,9 +172,9 @@ Public Class clsFilesAndFolders
                 ' applies only to the direct children of inPath; deeper files and folders keep
                 ' their names, overwrite is on and read-only is not cleared.
                 iSub = CopyFolder(subFolders(inFolder), Path.Combine(outPath, fullName)) 'call this function recursively
-                ' Abs adds a failed subtree's partial count as a positive number, so a subfolder
-                ' returning -3 adds 3.
-                iCopy += Math.Abs(iSub) 'pass back a positive value to find successes; accumlate negative values to find failures
+                ' The size counts every copy, and a failed subtree makes the total negative, so 2
+                ' copies here and a subfolder returning -3 give -5.
+                iCopy = If(iSub < 0 Or iCopy < 0, -(Math.Abs(iCopy) + Math.Abs(iSub)), iCopy + iSub) 'pass back a positive value to find successes; accumlate negative values to find failures
             Next
         Catch ex As Exception
             ' The first exception ends both loops; the count is negated, so four copies then an
@@ -182,7 +182,7 @@ Public Class clsFilesAndFolders
             errMsg = "CopyFolder Exception: " & ex.Message
             myLog.WriteError(errMsg, "", "")
             'Return negative value to find failures
-            iCopy = iCopy * -1
+            iCopy = -Math.Abs(iCopy)
         End Try
 
         Return iCopy
@@ -298,13 +298,13 @@ Public Class clsFilesAndFolders
                 ' creation in the recursive call.
                 Directory.CreateDirectory(Path.Combine(outPath, fullFileName))
                 iSub = CopyFolder(subFolders(inFolder), Path.Combine(outPath, fullFileName), CreateFolder, OverwriteFiles) 'call this function recursively
-                iCopy += Math.Abs(iSub) 'pass back a positive value to find successes; accumlate negative values to find failures
+                iCopy = If(iSub < 0 Or iCopy < 0, -(Math.Abs(iCopy) + Math.Abs(iSub)), iCopy + iSub) 'pass back a positive value to find successes; accumlate negative values to find failures
             Next
         Catch ex As Exception
             errMsg = "CopyFolder Exception (create sub folders): " & ex.Message
             myLog.WriteError(errMsg, "", "")
             'Return negative value to find failures
-            iCopy = iCopy * -1
+            iCopy = -Math.Abs(iCopy)
         End Try
 
         Return iCopy
@@ -493,7 +493,8 @@ Public Class clsFilesAndFolders
         Dim strReg As String = ""
         Dim folderName As String
         Dim outFile As String
-        Dim sReader = New StreamReader(ListFilename)
+        ' The list is read from memory, so a return or an error part way leaves no file open.
+        Dim sReader = New StreamReader(New MemoryStream(File.ReadAllBytes(ListFilename)))
         Dim readLine As String
         While (Not sReader.EndOfStream)
             readLine = sReader.ReadLine()
@@ -617,8 +618,9 @@ Public Class clsFilesAndFolders
         End Try
     End Function
     ''' <summary>
-    ''' Builds each level from left to right; "D:\A\B" creates "D:\A" then "D:\A\B". There is no
-    ''' Try, so a CreateDirectory failure throws to the caller.
+    ''' Builds each level from left to right; "D:\A\B" creates "D:\A" then "D:\A\B". A network path
+    ''' starts below its share, "\\server\share". There is no Try, so a CreateDirectory failure
+    ''' throws to the caller.
     ''' </summary>
     Public Function CreatePath(ByVal inPath As String) As Boolean
         Dim iFunc As String = "CreatePath"
@@ -629,9 +631,9 @@ Public Class clsFilesAndFolders
         Dim testPath As String
         Dim Temp() As String = Split(inPath, "\")
 
-        iStart = LBound(Temp) + 1
+        iStart = LBound(Temp) + If(Left(inPath, 2) = "\\", 4, 1)
         iStop = UBound(Temp)
-        testPath = Temp(iStart - 1)
+        testPath = String.Join("\", Temp, 0, iStart)
         For iPath = iStart To iStop
             testPath = testPath & "\" & Temp(iPath)
             If Not File.Exists(testPath) AndAlso Not Directory.Exists(testPath) Then

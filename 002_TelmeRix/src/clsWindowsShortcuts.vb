@@ -139,7 +139,8 @@ Public Class clsWindowsShortcuts
         ' Remove existing shortcuts if requested (default)
         '---------------------------------------------------------------------
         If DeleteExistingIcons Then
-            Me.DesktopShortcutRemove(sShortCutName)
+            ' The remover adds ".lnk" itself, so it gets the name without it.
+            Me.DesktopShortcutRemove(IO.Path.GetFileNameWithoutExtension(SourceShortCutPath))
         End If
 
         '
@@ -177,7 +178,11 @@ Public Class clsWindowsShortcuts
                     ' NOTE: Oddly, when access is denied, it actually is done.  So this catch all
                     ' is not needed but for some reason sReturn still has an error message.
                     ' We will verify file exists after copy.  But first, overwrite the sReturn variable.
-                    IO.File.Copy(SourceShortCutPath, sDestinationPath, True)
+                    Try
+                        IO.File.Copy(SourceShortCutPath, sDestinationPath, True)
+                    Catch exRetry As Exception
+                        sReturn = exRetry.Message
+                    End Try
                 End If
 
                 ' The file existing after the attempt counts as success and clears the error.
@@ -225,14 +230,9 @@ Public Class clsWindowsShortcuts
         Try
             Select Case ShortcutType
                 Case DesktopShortcutType.dstBoth
-                    ' Select Case True stops at the first match, so dstBoth deletes the personal
-                    ' shortcut if present, otherwise the common one.
-                    Select Case True
-                        Case IO.File.Exists(PersonalDesktop)
-                            IO.File.Delete(PersonalDesktop)
-                        Case IO.File.Exists(CommonDesktop)
-                            IO.File.Delete(CommonDesktop)
-                    End Select
+                    ' dstBoth deletes the shortcut from each desktop that has it.
+                    If IO.File.Exists(PersonalDesktop) Then IO.File.Delete(PersonalDesktop)
+                    If IO.File.Exists(CommonDesktop) Then IO.File.Delete(CommonDesktop)
 
                 Case DesktopShortcutType.dstCommon
                     If IO.File.Exists(CommonDesktop) Then IO.File.Delete(CommonDesktop)
