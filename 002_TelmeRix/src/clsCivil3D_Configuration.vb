@@ -366,6 +366,7 @@ Public Class clsCivil3D_Configuration
             End Using
 
         Catch ex As Exception
+            myLog.WriteError(ex.Message, MY_CLASS_NAME, "LoadIniSections")
             Return Nothing
         End Try
         Return myConfigData
@@ -701,7 +702,7 @@ Public Class clsCivil3D_Configuration
 
                     End If
                     'Check to see if this is a link to the desktop and if we need to overwrite it
-                    If IO.Path.GetExtension(myConfigPath.TargetPath).ToLower = ".lnk" And
+                    If IO.Path.GetExtension(myConfigPath.TargetPath).ToLower = ".lnk" AndAlso
                     InStr(IO.Path.GetDirectoryName(myConfigPath.TargetPath), "Desktop") > 0 Then
                         isDesktopShortCut = True
                         If myConfigPath.TargetPath.Contains(My.Application.Info.Title) Then
@@ -960,6 +961,7 @@ Public Class clsCivil3D_Configuration
                                 rString = myRegistry.UpdateKeyValue_HKLM(myReg.KeyPath, myReg.KeyName, myReg.KeyValue, myReg.KeyValueKind, True)
                             End If
                         End If
+                        If rString.Length > 0 Then Exit For
 
                     Next
                     If rString.Length > 0 Then
@@ -1165,7 +1167,7 @@ Public Class clsCivil3D_Configuration
                     End If
 
                     'Check to see if this is a link to the desktop and if we need to overwrite it
-                    If IO.Path.GetExtension(myConfigPath.TargetPath).ToLower = ".lnk" And
+                    If IO.Path.GetExtension(myConfigPath.TargetPath).ToLower = ".lnk" AndAlso
                     InStr(IO.Path.GetDirectoryName(myConfigPath.TargetPath), "Desktop") > 0 Then
                         isDesktopShortCut = True
                         If myConfigPath.TargetPath.Contains(My.Application.Info.Title) Then
