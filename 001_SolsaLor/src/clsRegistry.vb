@@ -118,17 +118,14 @@ Public Class clsRegistry : Implements IDisposable
     End Function
 
     ''' <summary>
-    ''' A failed create returns its message before anything is written. Because And evaluates both
-    ''' sides, DoesKeyExist_HKCU runs even when CreatePath is False; a missing key is then
-    ''' reported and not created.
+    ''' A missing key is created when CreatePath is True and reported otherwise. A failed create
+    ''' returns its message before anything is written.
     ''' </summary>
     Public Function UpdateKeyValue_HKCU(ByVal KeyPath As String, ByVal KeyValueName As String, _
                                ByVal KeyValue As String, ByVal CreatePath As Boolean) As String
         Dim ErrString As String = ""
-        If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) And CreatePath Then
-            ErrString = CreateSubKey_HKCU(KeyPath)
-        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
-            ErrString = "Registry key not found: HKCU\" & KeyPath
+        If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
+            If CreatePath Then ErrString = CreateSubKey_HKCU(KeyPath) Else ErrString = "Registry key not found: HKCU\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -153,10 +150,8 @@ Public Class clsRegistry : Implements IDisposable
                                ByVal KeyValue As String, ByVal KeyValueType As RegistryValueKind, _
                                ByVal CreatePath As Boolean) As String
         Dim ErrString As String = ""
-        If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) And CreatePath Then
-            ErrString = CreateSubKey_HKCU(KeyPath)
-        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
-            ErrString = "Registry key not found: HKCU\" & KeyPath
+        If Not DoesKeyExist_HKCU(KeyPath, KeyValueName) Then
+            If CreatePath Then ErrString = CreateSubKey_HKCU(KeyPath) Else ErrString = "Registry key not found: HKCU\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -223,10 +218,8 @@ Public Class clsRegistry : Implements IDisposable
     Public Function UpdateKeyValue_HKLM(ByVal KeyPath As String, ByVal KeyValueName As String, _
                                ByVal KeyValue As String, ByVal CreatePath As Boolean) As String
         Dim ErrString As String = ""
-        If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) And CreatePath Then
-            ErrString = CreateSubKey_HKLM(KeyPath)
-        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
-            ErrString = "Registry key not found: HKLM\" & KeyPath
+        If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
+            If CreatePath Then ErrString = CreateSubKey_HKLM(KeyPath) Else ErrString = "Registry key not found: HKLM\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
@@ -250,10 +243,8 @@ Public Class clsRegistry : Implements IDisposable
                                ByVal KeyValue As String, ByVal KeyValueType As RegistryValueKind, _
                                 ByVal CreatePath As Boolean) As String
         Dim ErrString As String = ""
-        If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) And CreatePath Then
-            ErrString = CreateSubKey_HKLM(KeyPath)
-        ElseIf Not CreatePath AndAlso Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
-            ErrString = "Registry key not found: HKLM\" & KeyPath
+        If Not DoesKeyExist_HKLM(KeyPath, KeyValueName) Then
+            If CreatePath Then ErrString = CreateSubKey_HKLM(KeyPath) Else ErrString = "Registry key not found: HKLM\" & KeyPath
         End If
         If ErrString.Length > 0 Then
             Return ErrString
