@@ -84,21 +84,21 @@ Public Class clsAppOptions
     ''' </summary>
     Public Function ParseCommandLine() As String
         'Read and verify command line arguments
-        Dim Parser As String
+        Dim Argument As String
 
         ' GetCommandLineArgs always holds the program path first, so Count > 1 means at least one
         ' real argument was passed.
         If Environment.GetCommandLineArgs.Count > 1 Then
-            For Each Parser In Environment.GetCommandLineArgs
+            For Each Argument In Environment.GetCommandLineArgs
                 Select Case True
                     ' The match is case-insensitive and looks anywhere in the argument, so
                     ' "-INI=..." also counts. The first matching argument wins.
-                    Case InStr(Parser, "-ini", CompareMethod.Text) > 0
+                    Case InStr(Argument, "-ini", CompareMethod.Text) > 0
                         ' Without "=" there is no path, and "" selects the default ini.
-                        Dim Separator As String() = Split(Parser, "=")
-                        If UBound(Separator) < 1 Then Return ""
-                        Return Separator(1)
-                    Case InStr(Parser, "-?", CompareMethod.Text) > 0
+                        Dim ArgumentParts As String() = Split(Argument, "=")
+                        If UBound(ArgumentParts) < 1 Then Return ""
+                        Return ArgumentParts(1)
+                    Case InStr(Argument, "-?", CompareMethod.Text) > 0
                         MsgBox("" & My.Application.Info.ProductName & " usage:" & vbNewLine & "[-ini=<full path to parameter ini file>]Optional .ini file containing custom download and update settings")
                         Return Nothing
                 End Select
@@ -253,7 +253,7 @@ Public Class clsAppOptions
             Dim myVersionYear As Integer
             ' This starts out as the global section name. It is reused as the per-year section
             ' name inside the loop.
-            Dim INI_SECTION_YYYY As String = INI_SECTION_GLOBAL
+            Dim SectionName As String = INI_SECTION_GLOBAL
 
             myLog.WriteLine("" & vbTab & "-> " & "Global Settings")
 
@@ -267,16 +267,16 @@ Public Class clsAppOptions
                 ' CBool accepts "True"/"False" in any case and numeric text such as "1" or "0".
                 ' Any other text, such as "yes", throws InvalidCastException and stops the whole
                 ' build.
-                .UpdateInSilentMode = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "UpdateInSilentMode", "False"))
+                .UpdateInSilentMode = CBool(INI.GetINIString(iniFilename, SectionName, "UpdateInSilentMode", "False"))
                 myLog.WriteLine("" & vbTab & vbTab & ">>> UpdateInSilentMode = " & .UpdateInSilentMode.ToString)
 
-                .StartUpdateAutomatically = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StartUpdateAutomatically", "False"))
+                .StartUpdateAutomatically = CBool(INI.GetINIString(iniFilename, SectionName, "StartUpdateAutomatically", "False"))
                 myLog.WriteLine("" & vbTab & vbTab & ">>> StartUpdateAutomatically = " & .StartUpdateAutomatically.ToString)
 
-                .AddDesktopIcon = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "AddDesktopIcon", "True"))
+                .AddDesktopIcon = CBool(INI.GetINIString(iniFilename, SectionName, "AddDesktopIcon", "True"))
                 myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
 
-                .SupportedVersions = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "SupportedVersions", "2022")
+                .SupportedVersions = INI.GetINIString(iniFilename, SectionName, "SupportedVersions", "2022")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
                 ' SupportedVersions is a comma list, so "2021, 2022" becomes 2021 and 2022, with
                 ' Trim removing the spaces. Empty entries are skipped; a non-numeric entry makes
@@ -288,13 +288,13 @@ Public Class clsAppOptions
                     If Trim(VersionAsString(i)).Length > 0 Then myVersionList.Add(CInt(Trim(VersionAsString(i))))
                 Next
 
-                .DownloadsFolder = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
+                .DownloadsFolder = INI.GetINIString(iniFilename, SectionName, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
 
-                .StateKitHomeFolder = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKitHomeFolder", "C:\ZENLABEX\StateKit")
+                .StateKitHomeFolder = INI.GetINIString(iniFilename, SectionName, "StateKitHomeFolder", "C:\ZENLABEX\StateKit")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
 
-                .WhatsNewURL = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "WhatsNewURL", "")
+                .WhatsNewURL = INI.GetINIString(iniFilename, SectionName, "WhatsNewURL", "")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> WhatsNewURL = " & .WhatsNewURL)
 
                 ' HelpURL is never read from the ini. It always points to the PDF in the
@@ -302,7 +302,7 @@ Public Class clsAppOptions
                 .HelpURL = IO.Path.Combine(My.Application.Info.DirectoryPath, "MELVARIA StateKit Updater User's Guide.pdf")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> HelpURL = " & .HelpURL)
 
-                .StateKit_HasApps = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKit_HasApps", "False"))
+                .StateKit_HasApps = CBool(INI.GetINIString(iniFilename, SectionName, "StateKit_HasApps", "False"))
                 myLog.WriteLine("" & vbTab & vbTab & ">>> StateKit_HasApps = " & .StateKit_HasApps.ToString)
 
             End With
@@ -324,7 +324,7 @@ Public Class clsAppOptions
                 ' The global section must be read before this point, because the per-year values
                 ' below copy from iniGlobal. With year 2022 the section becomes
                 ' "C3D_2022_OPTIONS".
-                INI_SECTION_YYYY = Replace(INI_SECTION, "YYYY", myVersionYear.ToString)
+                SectionName = Replace(INI_SECTION, "YYYY", myVersionYear.ToString)
 
                 ' Each year starts from empty options, so a year whose Civil 3D is not installed
                 ' keeps none of the previous year's values.
@@ -348,13 +348,13 @@ Public Class clsAppOptions
                     Else
 
                         ' An installed version is updated unless its section sets Update to False.
-                        .Update = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "Update", "True"))
+                        .Update = CBool(INI.GetINIString(iniFilename, SectionName, "Update", "True"))
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Update = " & .Update.ToString)
 
-                        .AddDesktopIcon = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "AddDesktopIcon", "True"))
+                        .AddDesktopIcon = CBool(INI.GetINIString(iniFilename, SectionName, "AddDesktopIcon", "True"))
                         myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
 
-                        .ForceUpdate = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ForceUpdate", "False"))
+                        .ForceUpdate = CBool(INI.GetINIString(iniFilename, SectionName, "ForceUpdate", "False"))
                         myLog.WriteLine("" & vbTab & vbTab & ">>> ForceUpdate = " & .ForceUpdate.ToString)
 
                         ' The per-year silent and auto-start flags always come from the global
@@ -365,25 +365,25 @@ Public Class clsAppOptions
                         .StartUpdateAutomatically = iniGlobal.StartUpdateAutomatically
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StartUpdateAutomatically = " & .StartUpdateAutomatically.ToString)
 
-                        .UpdateGroupPolicy = CBool(INI.GetINIString(iniFilename, INI_SECTION_YYYY, "UpdateGroupPolicy", "False"))
+                        .UpdateGroupPolicy = CBool(INI.GetINIString(iniFilename, SectionName, "UpdateGroupPolicy", "False"))
                         myLog.WriteLine("" & vbTab & vbTab & ">>> UpdateGroupPolicy = " & .UpdateGroupPolicy.ToString)
 
-                        .ScriptToRunAfterDownload = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ScriptToRunAfterDownload", "")
+                        .ScriptToRunAfterDownload = INI.GetINIString(iniFilename, SectionName, "ScriptToRunAfterDownload", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> ScriptToRunAfterDownload = " & .ScriptToRunAfterDownload)
 
-                        .ScriptToRunBeforeDownload = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ScriptToRunBeforeDownload", "")
+                        .ScriptToRunBeforeDownload = INI.GetINIString(iniFilename, SectionName, "ScriptToRunBeforeDownload", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> ScriptToRunBeforeDownload = " & .ScriptToRunBeforeDownload)
 
-                        .ScriptToRunAfterUpdate = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ScriptToRunAfterUpdate", "")
+                        .ScriptToRunAfterUpdate = INI.GetINIString(iniFilename, SectionName, "ScriptToRunAfterUpdate", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> ScriptToRunAfterUpdate = " & .ScriptToRunAfterUpdate)
 
-                        .ScriptToRunBeforeUpdate = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ScriptToRunBeforeUpdate", "")
+                        .ScriptToRunBeforeUpdate = INI.GetINIString(iniFilename, SectionName, "ScriptToRunBeforeUpdate", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> ScriptToRunBeforeUpdate = " & .ScriptToRunBeforeUpdate)
 
-                        .StateKitProfileName = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "ProfileName", "MELVARIA")
+                        .StateKitProfileName = INI.GetINIString(iniFilename, SectionName, "ProfileName", "MELVARIA")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitProfileName = " & .StateKitProfileName)
 
-                        .StateKit_SourceZIP = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKit_SourceZIP", "https://cadd-resources.example/StateKit/MELVARIAStateKit_2021.zip")
+                        .StateKit_SourceZIP = INI.GetINIString(iniFilename, SectionName, "StateKit_SourceZIP", "https://cadd-resources.example/StateKit/MELVARIAStateKit_2021.zip")
                         ' Only StateKit_SourceZIP, StateKit_DateFile and StateKitIni_Deployed go
                         ' through ExpandEnvironmentVariable. Other path values are used exactly as
                         ' read.
@@ -392,19 +392,19 @@ Public Class clsAppOptions
                         End Using
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKit_SourceZIP = " & .StateKit_SourceZIP)
 
-                        .StateKit_DateFile = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKit_DateFile", "https://cadd-resources.example/StateKit/update2022.txt")
+                        .StateKit_DateFile = INI.GetINIString(iniFilename, SectionName, "StateKit_DateFile", "https://cadd-resources.example/StateKit/update2022.txt")
                         Using myPath As New clsWindowsShortcuts
                             .StateKit_DateFile = myPath.ExpandEnvironmentVariable(.StateKit_DateFile)
                         End Using
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKit_DateFile = " & .StateKit_DateFile)
 
-                        .StateKitFolder_Download = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKitFolder_Download", "MELVARIAStateKit_" & myVersionYear.ToString)
+                        .StateKitFolder_Download = INI.GetINIString(iniFilename, SectionName, "StateKitFolder_Download", "MELVARIAStateKit_" & myVersionYear.ToString)
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitFolder_Download = " & .StateKitFolder_Download)
 
-                        .StateKitIni_Download = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKitIni_Download", "Source\App\MDTSK2022.bundle\Content\MELVARIAStatekit.ini")
+                        .StateKitIni_Download = INI.GetINIString(iniFilename, SectionName, "StateKitIni_Download", "Source\App\MDTSK2022.bundle\Content\MELVARIAStatekit.ini")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitIni_Download = " & .StateKitIni_Download)
 
-                        .StateKitIni_Deployed = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "StateKitIni_Deployed", "C:\ProgramData\Autodesk\ApplicationPlugins\MDTSK2022.bundle\Content\MELVARIAStatekit.ini")
+                        .StateKitIni_Deployed = INI.GetINIString(iniFilename, SectionName, "StateKitIni_Deployed", "C:\ProgramData\Autodesk\ApplicationPlugins\MDTSK2022.bundle\Content\MELVARIAStatekit.ini")
                         Using myPath As New clsWindowsShortcuts
                             .StateKitIni_Deployed = myPath.ExpandEnvironmentVariable(.StateKitIni_Deployed)
                         End Using
@@ -418,7 +418,7 @@ Public Class clsAppOptions
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKit_DateFile_Download = " & .StateKit_DateFile_Download)
                         myLog.WriteLine("" & vbTab & vbTab & ">>> StateKit_DateFile_Deployed = " & .StateKit_DateFile_Deployed)
 
-                        .RegistryTextFile_Download = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "RegistryTextFile_Download", "")
+                        .RegistryTextFile_Download = INI.GetINIString(iniFilename, SectionName, "RegistryTextFile_Download", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> RegistryTextFile_Download = " & .RegistryTextFile_Download)
 
                         ' The version ID is keyed by year in C3D_VERSION_ID, not in the per-year
@@ -430,10 +430,10 @@ Public Class clsAppOptions
                         .Civil3DRegistryFolder = INI.GetINIString(iniFilename, INI_SECTION_REGISTRY, myVersionYear.ToString, "ACAD-5100:409")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Civil 3D Registry Folder = " & .Civil3DRegistryFolder)
 
-                        .Civil3D_Shortcut = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "Civil3D_Shortcut", "")
+                        .Civil3D_Shortcut = INI.GetINIString(iniFilename, SectionName, "Civil3D_Shortcut", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Civil3D_Shortcut = " & .Civil3D_Shortcut)
 
-                        .Release = INI.GetINIString(iniFilename, INI_SECTION_YYYY, "Release", "")
+                        .Release = INI.GetINIString(iniFilename, SectionName, "Release", "")
                         myLog.WriteLine("" & vbTab & vbTab & ">>> Release = " & .Release)
 
                     End If

@@ -57,8 +57,8 @@ Public Class frmMain
         Dim C3DVersions As List(Of String)
         Dim sError As String = ""
         Dim sCurrentOp As String = ""
-        Using S As New clsFormDialogs
-            C3DVersions = S.ListView_GetItems(lvCivil3DVersions, True)
+        Using myDialogs As New clsFormDialogs
+            C3DVersions = myDialogs.ListView_GetItems(lvCivil3DVersions, True)
         End Using
 
         ' Fatal error
@@ -192,9 +192,9 @@ Public Class frmMain
     Private Sub lvCivil3DVersions_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lvCivil3DVersions.SelectedIndexChanged
         ' Clean up - prevent selecting disabled items
         ' ------------------------------------------------------------
-        Using x As New clsFormDialogs
+        Using myDialogs As New clsFormDialogs
             ' Keeps disabled rows from staying selected, since StartInstall skips them.
-            x.ListView_UnSelectDisabledLine(lvCivil3DVersions)
+            myDialogs.ListView_UnSelectDisabledLine(lvCivil3DVersions)
         End Using
     End Sub
 

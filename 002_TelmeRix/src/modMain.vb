@@ -104,10 +104,10 @@ Module modMain
         End If
         myGlobalOptions = myAppOptions.GlobalSettings
         ' =====================================================================================================================
-        Dim STATEKIT_STATUS_VERSION_NUMBER As String
-        Dim STATEKIT_LATEST_VERSION_NUMBER As String
-        Dim STATEKIT_STATUS_TEXT As String
-        STATEKIT_STATUS_TEXT = ""
+        Dim StateKitStatusVersion As String
+        Dim StateKitLatestVersion As String
+        Dim StateKitStatusText As String
+        StateKitStatusText = ""
         RepairsAvailable = False
         GetVersionString()
         ' =====================================================================================================================
@@ -120,8 +120,8 @@ Module modMain
             Dim myC3DInfo As clsCivil3D_Initalization.Civil3DParameters = myC3DInit.GetC3DVersion(VersionIdx)
             myC3DInit.GetSSAVersion(VersionIdx)
             ListStr.Clear()
-            STATEKIT_LATEST_VERSION_NUMBER = ""
-            STATEKIT_STATUS_VERSION_NUMBER = ""
+            StateKitLatestVersion = ""
+            StateKitStatusVersion = ""
             If myC3DInfo.isInstalled Then
                 myVersionOptions = myAppOptions.GetVersionOptions(VersionIdx)
                 With myC3DConfig
@@ -134,26 +134,26 @@ Module modMain
                     ErrorMessage = .DownloadDateFile()
                     ' The first failed date download stops the scan, so later versions get no row.
                     If ErrorMessage.Length > 0 Then Return ErrorMessage
-                    .GetDateAndVersion(StateKitDate, STATEKIT_LATEST_VERSION_NUMBER, STATEKIT_STATUS_VERSION_NUMBER)
+                    .GetDateAndVersion(StateKitDate, StateKitLatestVersion, StateKitStatusVersion)
                 End With
             End If
             If myC3DInfo.isInstalled = False Then
-                STATEKIT_STATUS_TEXT = STATEKIT_STATUS_C3D_NOTINSTALLED
-            ElseIf myC3DConfig.IsVersionUptoDate(STATEKIT_LATEST_VERSION_NUMBER) Then
-                STATEKIT_STATUS_TEXT = STATEKIT_STATUS_UPTODATE
+                StateKitStatusText = STATEKIT_STATUS_C3D_NOTINSTALLED
+            ElseIf myC3DConfig.IsVersionUptoDate(StateKitLatestVersion) Then
+                StateKitStatusText = STATEKIT_STATUS_UPTODATE
             Else
                 ' For example, a latest version of "3.2" gives "Update Pending - V3.2".
-                STATEKIT_STATUS_TEXT = STATEKIT_STATUS_PENDING & " - V" & STATEKIT_LATEST_VERSION_NUMBER
+                StateKitStatusText = STATEKIT_STATUS_PENDING & " - V" & StateKitLatestVersion
             End If
             ' Seven columns are added in this fixed order: name, installed, initialized, status,
             ' deployed date, deployed version, status version number.
             ListStr.Add("Civil 3D " & VersionIdx.ToString)
             ListStr.Add(myC3DInfo.isInstalled.ToString)
             ListStr.Add(myC3DInfo.isIntialized.ToString)
-            ListStr.Add(STATEKIT_STATUS_TEXT)
+            ListStr.Add(StateKitStatusText)
             ListStr.Add(myC3DConfig.DeployedDate)
             ListStr.Add(myC3DConfig.DeployedVersion)
-            ListStr.Add(STATEKIT_STATUS_VERSION_NUMBER)
+            ListStr.Add(StateKitStatusVersion)
             ' A separate dialog helper is created for each row and disposed as soon as the row is
             ' added.
             Using myDialog As New clsFormDialogs
@@ -193,8 +193,8 @@ Module modMain
     ''' </summary>
     Public Function MELVARIAComputer() As Boolean
         Dim MELVARIA_BIM_StateKit_Status As String = ""
-        Using Registry As New clsRegistry
-            MELVARIA_BIM_StateKit_Status = Registry.DoesKeyExist_HKLM("SOFTWARE\Autodesk", DEFAULT_PROFILE_NAME)
+        Using myRegistry As New clsRegistry
+            MELVARIA_BIM_StateKit_Status = myRegistry.DoesKeyExist_HKLM("SOFTWARE\Autodesk", DEFAULT_PROFILE_NAME)
         End Using
         Return (MELVARIA_BIM_StateKit_Status.Length > 0)
     End Function
