@@ -132,13 +132,13 @@ Public Class clsAppOptions
             myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
 
             .SupportedVersions = "2022"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions)
 
             .DownloadsFolder = "C:\ZENLABEX\StateKit\Downloads"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder)
 
             .StateKitHomeFolder = "C:\ZENLABEX\StateKit"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder)
 
             .HelpURL = IO.Path.Combine(My.Application.Info.DirectoryPath, "MELVARIA StateKit Updater User's Guide.pdf")
             .WhatsNewURL = ""
@@ -277,7 +277,7 @@ Public Class clsAppOptions
                 myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
 
                 .SupportedVersions = INI.GetINIString(iniFilename, SectionName, "SupportedVersions", "2022")
-                myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
+                myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions)
                 ' SupportedVersions is a comma list, so "2021, 2022" becomes 2021 and 2022, with
                 ' Trim removing the spaces. Empty entries are skipped; a non-numeric entry makes
                 ' CInt throw. A year listed twice makes myAppDict.Add throw ArgumentException
@@ -289,10 +289,10 @@ Public Class clsAppOptions
                 Next
 
                 .DownloadsFolder = INI.GetINIString(iniFilename, SectionName, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
-                myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
+                myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder)
 
                 .StateKitHomeFolder = INI.GetINIString(iniFilename, SectionName, "StateKitHomeFolder", "C:\ZENLABEX\StateKit")
-                myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
+                myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder)
 
                 .WhatsNewURL = INI.GetINIString(iniFilename, SectionName, "WhatsNewURL", "")
                 myLog.WriteLine("" & vbTab & vbTab & ">>> WhatsNewURL = " & .WhatsNewURL)

@@ -487,7 +487,7 @@ Public Class clsCivil3D_Configuration
 
         'Make sure C3D is not running
         If myC3DInit.IsCivil3DRunning(CInt(VersionYear)) Then
-            Return "Civil 3D " & VersionYear.ToString & " is currently active. Close all versions of Civil 3D before continuing."
+            Return "Civil 3D " & VersionYear & " is currently active. Close all versions of Civil 3D before continuing."
         End If
 
         'Remove the download from the local drive if it is here
@@ -544,7 +544,7 @@ Public Class clsCivil3D_Configuration
 
         'Make sure C3D is not running
         If myC3DInit.IsCivil3DRunning(CInt(VersionYear)) Then
-            Return "Civil 3D " & VersionYear.ToString & " is currently active. Close all versions of Civil 3D before continuing."
+            Return "Civil 3D " & VersionYear & " is currently active. Close all versions of Civil 3D before continuing."
         End If
 
         'This is the new way of removing the files

@@ -397,7 +397,7 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
                 Try
                     ' Modules(0) is the process's main exe. The first process whose modules cannot
                     ' be read ends the scan, and only the paths collected so far are returned.
-                    dirPaths.Add(item:=p.Modules.Item(0).FileName)
+                    dirPaths.Add(p.Modules.Item(0).FileName)
                 Catch ex As Exception
                     Return dirPaths
                 End Try
@@ -671,7 +671,7 @@ Public Class clsCivil3D_Initalization : Implements IDisposable
 
         ' This is stricter than mySSA.isIntialized: the Database folder must hold at least one
         ' file directly, not only in subfolders.
-        Return (Directory.GetFiles(mySSA.StormSanitaryDatabase).ToList.Count > 0)
+        Return (Directory.GetFiles(mySSA.StormSanitaryDatabase).Length > 0)
 
     End Function
 

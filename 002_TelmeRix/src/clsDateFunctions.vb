@@ -9,11 +9,11 @@ Public Class clsDateFunctions : Implements IDisposable
     Public Const DATE_MIN As String = "01/01/1900"
 
     Public Function IsDateNewer(Date1 As DateTime, Date2 As DateTime) As Boolean
-        Return IIf(Date1 > Date2, True, False)
+        Return Date1 > Date2
     End Function
 
     Public Function AreDatesEqual(Date1 As DateTime, Date2 As DateTime) As Boolean
-        Return IIf(Date1 = Date2, True, False)
+        Return Date1 = Date2
     End Function
 
     ''' <summary>

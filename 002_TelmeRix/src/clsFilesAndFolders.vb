@@ -19,7 +19,6 @@ Public Class clsFilesAndFolders
     Public Sub New()
     End Sub
     Public Function GetPathType(ByVal pathName As String) As PathType
-        Dim iFunc As String = "GetPathType"
         Try
             Select Case True
                 ' Any drive letter other than C is classed as a network drive; "D:\Kits" gives
@@ -89,7 +88,6 @@ Public Class clsFilesAndFolders
     ''' case-sensitive; with "Template" and "Site1", "Template.vbs" ends up as "Site1.vbs".
     ''' </summary>
     Public Function CopyFolder(inPath As String, ByVal outPath As String, ByVal oldName As String, ByVal newName As String, Optional ByVal MakeWritable As Boolean = True) As Integer
-        Dim iFunc As String = "CopyFolder"
         Dim errMsg As String = ""
         Dim inFile As Integer
         Dim inFolder As Integer
@@ -188,7 +186,6 @@ Public Class clsFilesAndFolders
         Return iCopy
     End Function
     Public Function CopyFolder(inPath As String, ByVal outPath As String, Optional ByVal CreateFolder As Boolean = True, Optional ByVal OverwriteFiles As Boolean = True) As Integer
-        Dim iFunc As String = "CopyFolder"
         Dim errMsg As String = ""
         Dim inFolder As Integer 'file and folder index
         Dim m As Integer
@@ -478,7 +475,6 @@ Public Class clsFilesAndFolders
     ''' wildcard, empty lines included, are skipped.
     ''' </summary>
     Public Function DeleteFilesFromListFile(ByVal ListFilename As String) As String
-        Dim iFunc As String = "DeleteFilesFromListFile"
         If Not File.Exists(ListFilename) Then
             myLog.WriteLine("")
             myLog.WriteLine("No delete list file found")
@@ -589,7 +585,6 @@ Public Class clsFilesAndFolders
     End Function
     Public Function GetFolderFromPath(ByVal inPath As String) As String
         Dim Temp() As String
-        Dim iFunc As String = "GetFolderFromPath"
 
         GetFolderFromPath = ""
         Try
@@ -623,7 +618,6 @@ Public Class clsFilesAndFolders
     ''' throws to the caller.
     ''' </summary>
     Public Function CreatePath(ByVal inPath As String) As Boolean
-        Dim iFunc As String = "CreatePath"
         If (Directory.Exists(inPath)) Then Return True
         Dim iStart As Integer
         Dim iStop As Integer

@@ -203,10 +203,8 @@ Module modMain
     ''' </summary>
     Private Function GetVersionString() As String
         Dim ret As String = ""
-        Dim valStr As String = ""
         For Each val As Integer In myAppOptions.VersionList
-            valStr = CStr(val)
-            ret += " " & valStr
+            ret += " " & CStr(val)
         Next
         Return ret
     End Function
