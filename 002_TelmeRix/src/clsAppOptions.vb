@@ -167,7 +167,7 @@ Public Class clsAppOptions
                 .VersionYear = i
                 ' 01/01/1900 serves as the "no update seen yet" date. Because day and month are
                 ' both 01, it parses the same under any culture.
-                .NewestUpdateDate = CDate("01/01/1900")
+                .NewestUpdateDate = CDate(DATE_MIN)
 
                 .IsCivil3DInstalled = myC3DInfo.isInstalled
                 .IsUpdatePending = False

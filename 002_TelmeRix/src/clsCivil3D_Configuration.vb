@@ -194,7 +194,7 @@ Public Class clsCivil3D_Configuration
     Public Function IsUpToDate() As Boolean
         Using myDateFunctions As New clsDateFunctions
             If myDateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, myIniParamsDeployed.LastUpdateInstalled) Then
-                If myDateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If myDateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate(DATE_MIN)) Then
                     Return False
                 Else
                     Return True
@@ -226,7 +226,7 @@ Public Class clsCivil3D_Configuration
     Public ReadOnly Property DeployedDate As String
         Get
             Using myDateFunctions As New clsDateFunctions
-                If myDateFunctions.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If myDateFunctions.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate(DATE_MIN)) Then
                     Return ""
                 Else
                     Return myIniParamsDeployed.LastUpdateInstalled.ToShortDateString
@@ -313,7 +313,7 @@ Public Class clsCivil3D_Configuration
     End Function
     Private Function ClearIniParameters() As IniParameters
         With ClearIniParameters
-            .LastUpdateInstalled = CDate("01/01/1900")
+            .LastUpdateInstalled = CDate(DATE_MIN)
             .StateKitVersion = ""
             .UpdatePath = ""
             .FileRemoveList = ""
