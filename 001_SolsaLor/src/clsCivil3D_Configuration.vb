@@ -91,8 +91,8 @@ Public Class clsCivil3D_Configuration
 
             ' %APPDATA% is expanded before Path.Combine so that the profile path is a real folder.
             .ProfileUserPath = CurrentVersionProfile
-            Using regShortcuts As New clsWindowsShortcuts
-                .ProfileUserPath = regShortcuts.ExpandEnvironmentVariable(.ProfileUserPath)
+            Using linkFunctions As New clsWindowsShortcuts
+                .ProfileUserPath = linkFunctions.ExpandEnvironmentVariable(.ProfileUserPath)
             End Using
 
             ' Without a profile name both profile paths are "", which RemoveRegistryProfile treats
@@ -197,9 +197,9 @@ Public Class clsCivil3D_Configuration
     Public Function IsDefaultInstalled() As Boolean
         Dim DefaultIni As String
 
-        Using regShortcuts As New clsWindowsShortcuts
+        Using linkFunctions As New clsWindowsShortcuts
             DefaultIni = "C:\ProgramData\Autodesk\ApplicationPlugins\MDTSK2022.bundle\Content\MELVARIAStatekit.ini"
-            DefaultIni = regShortcuts.ExpandEnvironmentVariable(DefaultIni)
+            DefaultIni = linkFunctions.ExpandEnvironmentVariable(DefaultIni)
             DefaultIni = Replace(DefaultIni, "2022", myC3DConfig.VersionYear.ToString)
             Return File.Exists(DefaultIni)
         End Using
@@ -462,8 +462,8 @@ Public Class clsCivil3D_Configuration
                             End If
                             .TargetPath = Replace(iniFile.GetINIString(iniFilename, strSection, "Target", ""), "/", "\")
 
-                            Using regShortcuts As New clsWindowsShortcuts
-                                .TargetPath = regShortcuts.ExpandEnvironmentVariable(.TargetPath)
+                            Using linkFunctions As New clsWindowsShortcuts
+                                .TargetPath = linkFunctions.ExpandEnvironmentVariable(.TargetPath)
                             End Using
                             .SourceFullPath = Path.Combine(UpdatePath, .SourcePath)
                         End With
@@ -793,7 +793,7 @@ Public Class clsCivil3D_Configuration
             .WriteLine("")
         End With
 
-        Dim enumInfo As clsFilesAndFolders.FileFolderType
+        Dim fileOrFolder As clsFilesAndFolders.FileFolderType
         Dim sourceFullFilename As String
         Dim targetFullFilename As String
         Dim isDesktopShortcut As Boolean
@@ -830,12 +830,12 @@ Public Class clsCivil3D_Configuration
                             addDesktopIcon = myGlobalOptions.AddDesktopIcon
                         End If
 
-                        Using regLink As New clsWindowsShortcuts
+                        Using linkFunctions As New clsWindowsShortcuts
                             Dim oneDriveLink As String
                             ' A non-empty OneDrive desktop replaces the whole TargetPath, not just
                             ' its folder. In the shortcut case TargetPath is then only used for
                             ' the blank check, the log and the progress text.
-                            oneDriveLink = regLink.OneDriveDesktop
+                            oneDriveLink = linkFunctions.OneDriveDesktop
                             If oneDriveLink.Length > 0 Then
                                 configSection.TargetPath = oneDriveLink
                                 .WriteLine("" + vbTab + vbTab + "--> Windows Desktop target changed for OneDrive connection: " + configSection.TargetPath)
@@ -855,7 +855,7 @@ Public Class clsCivil3D_Configuration
                         ' Removal classifies the target path, while UpdatesCopy classifies the
                         ' source path. A target that no longer exists falls to the "not
                         ' recognized" case.
-                        enumInfo = fileFunctions.IsFileOrFolder(targetFullFilename)
+                        fileOrFolder = fileFunctions.IsFileOrFolder(targetFullFilename)
 
                         ' Select Case True takes the first match, so a desktop shortcut never
                         ' reaches the file or folder handling. That shortcut is removed by the
@@ -867,7 +867,7 @@ Public Class clsCivil3D_Configuration
                                         linkFunctions.DesktopShortcutRemove(Path.GetFileNameWithoutExtension(sourceFullFilename), clsWindowsShortcuts.DesktopShortcutType.dstBoth)
                                     End Using
                                 End If
-                            Case enumInfo = clsFilesAndFolders.FileFolderType.IsFile
+                            Case fileOrFolder = clsFilesAndFolders.FileFolderType.IsFile
                                 myLog.WriteLine("" + vbTab + vbTab + vbTab + "---> Target is a file")
                                 ' DoEvents lets the progress dialog repaint during the loop, and
                                 ' also lets other UI events run mid-loop.
@@ -883,7 +883,7 @@ Public Class clsCivil3D_Configuration
                                         File.Delete(targetFullFilename)
                                     End If
                                 End If
-                            Case enumInfo = clsFilesAndFolders.FileFolderType.IsFolder
+                            Case fileOrFolder = clsFilesAndFolders.FileFolderType.IsFolder
                                 myLog.WriteLine("" + vbTab + vbTab + vbTab + "---> Target is a folder")
                                 If configSection.ClearFirst Then
                                     fileFunctions.SetFolderReadOnly(targetFullFilename, False)
@@ -1143,7 +1143,7 @@ Public Class clsCivil3D_Configuration
     Private Function UpdatesCopy(myDialog As clsFormDialogs) As Integer
         Dim intCountTotal As Integer = 0
         Dim intCountFiles As Integer = 0
-        Dim intCountFolders As Integer = 0
+        Dim intCountSections As Integer = 0
 
         With myLog
             .WriteLine("")
@@ -1152,7 +1152,7 @@ Public Class clsCivil3D_Configuration
             .WriteLine("")
         End With
 
-        Dim enumInfo As clsFilesAndFolders.FileFolderType
+        Dim fileOrFolder As clsFilesAndFolders.FileFolderType
         Dim sourceFullFilename As String
         Dim targetFullFilename As String
         Dim isDesktopShortcut As Boolean
@@ -1167,12 +1167,12 @@ Public Class clsCivil3D_Configuration
                 isDesktopShortcut = False
                 addDesktopIcon = False
 
-                intCountFolders = intCountFolders + 1
+                intCountSections = intCountSections + 1
                 configSection = myConfigSectionsDownload.SectionDict.Item(sectionName)
 
                 With myLog
                     .WriteLine("" + vbTab + ".............................")
-                    .WriteLine("" + vbTab + "Configuration Section " + intCountFolders.ToString)
+                    .WriteLine("" + vbTab + "Configuration Section " + intCountSections.ToString)
                     .WriteLine("" + vbTab + vbTab + "--> Name: " + configSection.SectionName)
                     .WriteLine("" + vbTab + vbTab + "--> Source: " + configSection.SourceFullPath)
                     .WriteLine("" + vbTab + vbTab + "--> Target: " + configSection.TargetPath)
@@ -1184,9 +1184,9 @@ Public Class clsCivil3D_Configuration
                             addDesktopIcon = myGlobalOptions.AddDesktopIcon
                         End If
 
-                        Using regLink As New clsWindowsShortcuts
+                        Using linkFunctions As New clsWindowsShortcuts
                             Dim oneDriveLink As String
-                            oneDriveLink = regLink.OneDriveDesktop
+                            oneDriveLink = linkFunctions.OneDriveDesktop
                             If oneDriveLink.Length > 0 Then
                                 configSection.TargetPath = oneDriveLink
                                 .WriteLine("" + vbTab + vbTab + "--> Windows Desktop target changed for OneDrive connection: " + configSection.TargetPath)
@@ -1205,7 +1205,7 @@ Public Class clsCivil3D_Configuration
                         sourceFullFilename = Trim(configSection.SourceFullPath)
                         ' During update the source decides between file and folder. A source that
                         ' is missing falls to "not recognized" and nothing is copied.
-                        enumInfo = fileFunctions.IsFileOrFolder(sourceFullFilename)
+                        fileOrFolder = fileFunctions.IsFileOrFolder(sourceFullFilename)
 
                         Select Case True
                             Case isDesktopShortcut
@@ -1218,7 +1218,7 @@ Public Class clsCivil3D_Configuration
                                         End If
                                     End Using
                                 End If
-                            Case enumInfo = clsFilesAndFolders.FileFolderType.IsFile
+                            Case fileOrFolder = clsFilesAndFolders.FileFolderType.IsFile
                                 myLog.WriteLine("" + vbTab + vbTab + vbTab + "---> Source is a file")
                                 System.Windows.Forms.Application.DoEvents()
                                 ' With ClearFirst, an existing target is deleted, so the copy
@@ -1264,7 +1264,7 @@ Public Class clsCivil3D_Configuration
                                         myLog.WriteLine("" + vbTab + vbTab + vbTab + "---> Target exists, Overwrite = False, file not copied")
                                     End If
                                 End If
-                            Case enumInfo = clsFilesAndFolders.FileFolderType.IsFolder
+                            Case fileOrFolder = clsFilesAndFolders.FileFolderType.IsFolder
                                 myLog.WriteLine("" + vbTab + vbTab + vbTab + "---> Source is a folder")
                                 If configSection.ClearFirst Then
 

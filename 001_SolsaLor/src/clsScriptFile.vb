@@ -18,8 +18,8 @@ Public Class clsScriptFile : Implements IDisposable
                 If AsMinimized Then .WindowStyle = ProcessWindowStyle.Hidden
 
             End With
-            Dim MyProp As Process = Process.Start(StartInfo)
-            If WaitForCompletion Then MyProp.WaitForExit()
+            Dim MyProcess As Process = Process.Start(StartInfo)
+            If WaitForCompletion Then MyProcess.WaitForExit()
             Return True
         Catch ex As Exception
             ' The modal box blocks the caller until it is dismissed.
