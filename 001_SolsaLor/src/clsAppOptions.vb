@@ -90,7 +90,7 @@ Public Class clsAppOptions
                         ' that contains a second "=" is cut off at it.
                         Dim strs As String() = Split(arg, "=")
                         If UBound(strs) < 1 Then Return ""
-                        Return (strs(1))
+                        Return strs(1)
                     Case InStr(arg, "-?", CompareMethod.Text) > 0
                         MsgBox(My.Application.Info.ProductName & " usage:" & vbCrLf _
                              & "[-ini=<full path to parameter ini file>]" _
@@ -125,11 +125,11 @@ Public Class clsAppOptions
             .AddDesktopIcon = True
             myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
             .SupportedVersions = "2022"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions)
             .DownloadsFolder = "C:\ZENLABEX\StateKit\Downloads"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder)
             .StateKitHomeFolder = "C:\ZENLABEX\StateKit"
-            myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
+            myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder)
             .HelpURL = System.IO.Path.Combine(My.Application.Info.DirectoryPath, "MELVARIA StateKit Updater User's Guide.pdf")
             .WhatsNewURL = ""
         End With
@@ -224,7 +224,7 @@ Public Class clsAppOptions
                     .AddDesktopIcon = CBool(myIniFile.GetINIString(iniFilename, sect, "AddDesktopIcon", "True"))
                     myLog.WriteLine("" & vbTab & vbTab & ">>> AddDesktopIcon = " & .AddDesktopIcon.ToString)
                     .SupportedVersions = myIniFile.GetINIString(iniFilename, sect, "SupportedVersions", "2022")
-                    myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions.ToString)
+                    myLog.WriteLine("" & vbTab & vbTab & ">>> SupportedVersions = " & .SupportedVersions)
                     ' A SupportedVersions of "2022, 2023" yields 2022 and 2023; empty entries are
                     ' skipped. Any non-numeric entry fails the Integer conversion in Add.
                     Dim strs As String() = Split(.SupportedVersions, ",")
@@ -233,9 +233,9 @@ Public Class clsAppOptions
                         If Trim(strs(i)).Length > 0 Then myVersionList.Add(Trim(strs(i)))
                     Next
                     .DownloadsFolder = myIniFile.GetINIString(iniFilename, sect, "DownloadsFolder", "C:\ZENLABEX\StateKit\Downloads")
-                    myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder.ToString)
+                    myLog.WriteLine("" & vbTab & vbTab & ">>> DownloadsFolder = " & .DownloadsFolder)
                     .StateKitHomeFolder = myIniFile.GetINIString(iniFilename, sect, "StateKitHomeFolder", "C:\ZENLABEX\StateKit")
-                    myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder.ToString)
+                    myLog.WriteLine("" & vbTab & vbTab & ">>> StateKitHomeFolder = " & .StateKitHomeFolder)
                     .WhatsNewURL = myIniFile.GetINIString(iniFilename, sect, "WhatsNewURL", "")
                     myLog.WriteLine("" & vbTab & vbTab & ">>> WhatsNewURL = " & .WhatsNewURL)
 

@@ -422,7 +422,6 @@ Public Class clsCivil3D_Configuration
         Dim sectionPath As ConfigUpdatePath
 
         Dim i As Integer
-        Dim strData As String
         Dim strSection As String
 
         If Not File.Exists(iniFilename) Then
@@ -440,9 +439,8 @@ Public Class clsCivil3D_Configuration
                 sectionData.SectionDict = New Dictionary(Of String, ConfigUpdatePath)
 
                 For i = 1 To sectionData.Count
-                    strData = iniFile.GetINIString(iniFilename, "CONFIGURATION", i.ToString, "")
-                    If strData.Length > 0 Then
-                        strSection = strData
+                    strSection = iniFile.GetINIString(iniFilename, "CONFIGURATION", i.ToString, "")
+                    If strSection.Length > 0 Then
                         With sectionPath
                             .SectionName = strSection
                             ' sectionPath is reused across passes, but all seven fields are
@@ -605,7 +603,7 @@ Public Class clsCivil3D_Configuration
         myC3DInit.SetVersionDefault(VersionYear, clsCivil3D_Initalization.Civil3DProfile.Other)
 
         If myC3DInit.IsCivil3DRunning Then
-            Return "Civil 3D " + VersionYear.ToString + " is currently active. Close all versions of Civil 3D before continuing."
+            Return "Civil 3D " + VersionYear + " is currently active. Close all versions of Civil 3D before continuing."
         End If
 
         Using webServer As New clsStateKit_Web_Server
@@ -661,7 +659,7 @@ Public Class clsCivil3D_Configuration
         myC3DInit.SetVersionDefault(VersionYear, clsCivil3D_Initalization.Civil3DProfile.Other)
 
         If myC3DInit.IsCivil3DRunning Then
-            Return "Civil 3D " + VersionYear.ToString + " is currently active. Close all versions of Civil 3D before continuing."
+            Return "Civil 3D " + VersionYear + " is currently active. Close all versions of Civil 3D before continuing."
         End If
 
         Dim removeFilename As String

@@ -44,10 +44,8 @@ Public Class clsRegistry : Implements IDisposable
     ''' empty stored value.
     ''' </summary>
     Public Function GetKeyValue(ByVal KeyPath As String, ByVal KeyValueName As String) As String
-        Dim KeyValue As String
         Try
-            KeyValue = My.Computer.Registry.GetValue(KeyPath, KeyValueName, "").ToString()
-            Return KeyValue
+            Return My.Computer.Registry.GetValue(KeyPath, KeyValueName, "").ToString()
         Catch
             Return ""
         End Try
@@ -182,10 +180,8 @@ Public Class clsRegistry : Implements IDisposable
     ''' On failure this returns "", as GetKeyValue_HKLM does.
     ''' </summary>
     Public Function GetKeyValue_HKCU(ByVal KeyPath As String, ByVal KeyValueName As String) As String
-        Dim KeyValue As String
         Try
-            KeyValue = My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & KeyPath, KeyValueName, "").ToString()
-            Return KeyValue
+            Return My.Computer.Registry.GetValue("HKEY_CURRENT_USER\" & KeyPath, KeyValueName, "").ToString()
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "GetKeyValue_HKCU")
             Return ""
@@ -273,10 +269,8 @@ Public Class clsRegistry : Implements IDisposable
     End Function
 
     Public Function GetKeyValue_HKLM(ByVal KeyPath As String, ByVal KeyValueName As String) As String
-        Dim KeyValue As String
         Try
-            KeyValue = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & KeyPath, KeyValueName, "").ToString()
-            Return KeyValue
+            Return My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\" & KeyPath, KeyValueName, "").ToString()
         Catch ex As Exception
             myLog.WriteError(ex.Message, "clsRegistry", "GetKeyValue_HKLM")
             Return ""
