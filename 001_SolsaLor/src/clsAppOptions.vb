@@ -150,7 +150,7 @@ Public Class clsAppOptions
                 .VersionYear = v
                 ' The string is converted to Date. 01/01/1900 reads the same whether the culture
                 ' puts the day or the month first.
-                .NewestUpdateDate = "01/01/1900"
+                .NewestUpdateDate = DATE_MIN
                 .IsCivil3DInstalled = myC3DInit.IsCivil3DInstalled
                 .IsUpdatePending = False
                 .IsCivil3DInitialized = myC3DInit.IsCivil3DInitialized

@@ -213,7 +213,7 @@ Public Class clsCivil3D_Configuration
         Using dateFunctions As New clsDateFunctions
             If dateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, myIniParamsDeployed.LastUpdateInstalled) Then
                 ' Day and month are both 01, so parsing gives the same date in any culture order.
-                If dateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If dateFunctions.AreDatesEqual(myIniParamsDownload.LastUpdateInstalled, CDate(DATE_MIN)) Then
                     Return False
                 Else
                     Return True
@@ -256,7 +256,7 @@ Public Class clsCivil3D_Configuration
     Public ReadOnly Property DeployedDate() As String
         Get
             Using dateFunctions As New clsDateFunctions
-                If dateFunctions.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate("01/01/1900")) Then
+                If dateFunctions.AreDatesEqual(myIniParamsDeployed.LastUpdateInstalled, CDate(DATE_MIN)) Then
                     Return ""
                 Else
                     Return myIniParamsDeployed.LastUpdateInstalled.ToShortDateString
@@ -344,7 +344,7 @@ Public Class clsCivil3D_Configuration
 
     Private Function ClearIniParameters() As IniParameters
         Dim iniParams As IniParameters
-        iniParams.LastUpdateInstalled = CDate("01/01/1900")
+        iniParams.LastUpdateInstalled = CDate(DATE_MIN)
         iniParams.StateKitVersion = ""
         iniParams.UpdatePath = ""
         iniParams.FileRemoveList = ""

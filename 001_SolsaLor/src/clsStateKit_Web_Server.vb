@@ -129,7 +129,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
 
                 Using myini As New clsIniFile
                     Dim DateString As String = myini.GetINIString(myClassData.localDateFilename, _
-                                                                  "DATE_VERSION", "DATE", "01/01/1900")
+                                                                  "DATE_VERSION", "DATE", DATE_MIN)
                     ' Without the file, zipVersion stays "". With the file but no VERSION key, it
                     ' becomes "----".
                     zipVersion = myini.GetINIString(myClassData.localDateFilename, "DATE_VERSION", _
@@ -206,7 +206,7 @@ Public Class clsStateKit_Web_Server : Implements IDisposable
     ''' </summary>
     Private Function GetAlternateDate() As Date
         ' Parsed with the current culture; 01/01/1900 reads the same as month/day or day/month.
-        Dim alternateDate As Date = CDate("01/01/1900")
+        Dim alternateDate As Date = CDate(DATE_MIN)
         myLog.WriteLine(Chr(9) & "-> Checking alternate date")
 
         Try
